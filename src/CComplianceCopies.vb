@@ -475,10 +475,10 @@ errHandler:
 
             'Also handle last item
             If iLoopStart = 1 Then
-                ccRecipient = ccValue
+                ccRecipient = Trim(ccValue)
             Else
                 ' Continuing the example: Mid("a;b", 3, 3 - 3 + 1) gives "b".
-                ccRecipient = Mid(ccValue, iLoopStart, Len(ccValue) - iLoopStart + 1)
+                ccRecipient = Trim(Mid(ccValue, iLoopStart, Len(ccValue) - iLoopStart + 1))
             End If
 
             myNewRecipient = myCurrentRecipients.Add(ccRecipient)

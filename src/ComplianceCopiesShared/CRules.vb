@@ -171,7 +171,7 @@ Namespace ComplianceCopiesShared
         Public Function Load() As Boolean
             Return LoadXMLFile()
         End Function
-        Private Function LoadXMLFile() As String
+        Private Function LoadXMLFile() As Boolean
             On Error GoTo ErrorHandler
             Dim exposureString As String : Dim readSettingsStatus As Boolean = False
             Dim settingsFile As String : Dim exposureFile As String
