@@ -11,8 +11,8 @@ Module Program
     Function Main(ByVal args() As String) As Integer
         Dim options As New Dictionary(Of String, String)
         For Each arg As String In args
-            Dim pair() As String = arg.Split("="c)
-            options(pair(0).ToLower()) = If(pair.Length > 1, arg.Substring(pair(0).Length + 1), "")
+            Dim pair() As String = arg.Split({"="c}, 2)
+            options(pair(0).ToLower()) = If(pair.Length > 1, pair(1), "")
         Next
         Dim opt = Function(name As String, fallback As String) If(options.ContainsKey(name), options(name), fallback)
 
