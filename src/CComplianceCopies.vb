@@ -217,7 +217,7 @@ errHandler:
         '//**optional module API function
         On Error GoTo errHandler
 
-        Dim olMailItem As Outlook.MailItem = Nothing
+        Dim olMailItem As Object = Nothing
 
         Dim iCheckCCEnabled As Integer
         Dim sCheckCCEnabled As String
@@ -290,8 +290,8 @@ errHandler:
                 WriteToLog("YSItemEvent", "MeetingItem also wanted: " & strType)
             End If
 
-            ' TryCast gives Nothing instead of raising when the item is another Outlook type.
-            olMailItem = TryCast(item, Outlook.MailItem)
+            ' The item is kept late-bound, as meeting and task request items are not MailItems.
+            olMailItem = item
             iStart = 4
 
             WriteToLog("YSItemEvent", "Retrieving options")
@@ -682,7 +682,6 @@ errHandler:
                 ' The To line is split on ";" so each recipient is tested on its own. Single
                 ' quotes around a recipient are removed first.
                 pattern = LCase(CStr(olMailItem.To))
-                pattern = StripQuotes(pattern)
 
                 WriteToLog("CheckCC", "Looking for To '" & pattern & "'")
 
@@ -694,7 +693,7 @@ errHandler:
                 myKeywords.KeywordList = pattern
 
                 For iCounter = 0 To myKeywords.PhraseCount() - 1
-                    pattern = myKeywords.PhraseItem(iCounter)
+                    pattern = StripQuotes(myKeywords.PhraseItem(iCounter))
 
                     WriteToLog("CheckCC", "Checking To '" & pattern & "'")
 
@@ -1102,7 +1101,7 @@ errHandler:
     ''' copy. The ExceptionType values are: 0 none, 1 To, 2 subject, 3 account, 4 sent-on-behalf-of
     ''' plus From, 5 sent-on-behalf-of only, 6 private. Any other value returns False.
     ''' </summary>
-    Private Function CheckForExceptions(ByRef olMailItem As Outlook.MailItem, ByRef theRule As ComplianceCopiesShared.CRule) As Boolean
+    Private Function CheckForExceptions(ByRef olMailItem As Object, ByRef theRule As ComplianceCopiesShared.CRule) As Boolean
         On Error GoTo errHandler
 
         CheckForExceptions = False
@@ -1447,7 +1446,7 @@ errHandler:
     ''' fails never leaves the previous message's values in place. The return value is never
     ''' assigned.
     ''' </summary>
-    Private Function FetchExceptionParameters(ByRef olMailItem As Outlook.MailItem) As Boolean
+    Private Function FetchExceptionParameters(ByRef olMailItem As Object) As Boolean
         On Error Resume Next
 
         m_emailAccountName = ""

@@ -37,18 +37,22 @@ Namespace Microsoft.Office.Interop.Outlook
         Public Property CurrentUser As Redemption.RDOAddressEntry
         Public ReadOnly Property Accounts As New List(Of Redemption.RDOAccount)
         Public ReadOnly Property AddressEntries As New List(Of Redemption.RDOAddressEntry)
-        Friend ReadOnly Messages As New Dictionary(Of String, MailItem)
+        Friend ReadOnly Messages As New Dictionary(Of String, OutlookItem)
 
         Public Sub New()
             Current = Me
         End Sub
     End Class
 
-    Public Class MailItem
+    ''' <summary>
+    ''' What Outlook's mail and meeting items both have. Neither is the other: the module takes
+    ''' the item as Object.
+    ''' </summary>
+    Public MustInherit Class OutlookItem
         Private ReadOnly m_session As MAPISession
         Private m_entryId As String = ""
 
-        Public Sub New(ByVal session As [NameSpace])
+        Protected Sub New(ByVal session As [NameSpace])
             m_session = session.MAPIOBJECT
             Recipients = New Recipients(m_session)
             MAPIOBJECT = New Redemption.RDOMail(m_session)
@@ -83,6 +87,25 @@ Namespace Microsoft.Office.Interop.Outlook
         Public Sub Save()
             If m_entryId = "" Then m_entryId = Guid.NewGuid().ToString("N").ToUpper()
             m_session.Messages(m_entryId) = Me
+        End Sub
+    End Class
+
+    Public Class MailItem
+        Inherits OutlookItem
+
+        Public Sub New(ByVal session As [NameSpace])
+            MyBase.New(session)
+        End Sub
+    End Class
+
+    ''' <summary>
+    ''' A meeting request being sent.
+    ''' </summary>
+    Public Class MeetingItem
+        Inherits OutlookItem
+
+        Public Sub New(ByVal session As [NameSpace])
+            MyBase.New(session)
         End Sub
     End Class
 

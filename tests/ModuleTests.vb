@@ -67,17 +67,17 @@ Public Class ModuleTests
         Return theModule
     End Function
 
-    Private Shared Function CopiesOf(ByVal mail As MailItem) As String
+    Private Shared Function CopiesOf(ByVal mail As OutlookItem) As String
         Return String.Join(" ", From r In mail.Recipients Where r.Type <> 1 Select If(r.Type = 3, "BCC:", "CC:") & r.Name)
     End Function
 
     ''' <summary>
     ''' Sends one message through a new engine and module, and answers the copies it got.
     ''' </summary>
-    Private Function Copies(Optional toLine As String = "ann@example.com", Optional subject As String = "Hello", Optional isPrivate As Boolean = False, Optional account As String = "", Optional sender As String = "", Optional onBehalfOf As String = "", Optional accounts As String = "Main;Work", Optional user As String = "Pat Lee;pat@example.com", Optional submitted As Boolean = False) As String
+    Private Function Copies(Optional toLine As String = "ann@example.com", Optional subject As String = "Hello", Optional isPrivate As Boolean = False, Optional account As String = "", Optional sender As String = "", Optional onBehalfOf As String = "", Optional accounts As String = "Main;Work", Optional user As String = "Pat Lee;pat@example.com", Optional submitted As Boolean = False, Optional meeting As Boolean = False) As String
         Dim engine As New Engine(user, accounts)
         StartModule(engine).YSExplorerOpen(Nothing)
-        Dim mail = engine.CreateMessage(toLine, subject, isPrivate, account, sender, onBehalfOf)
+        Dim mail = engine.CreateMessage(toLine, subject, isPrivate, account, sender, onBehalfOf, meeting)
         mail.Submitted = submitted
         Assert.True(engine.Send(mail))
         Return CopiesOf(mail)
@@ -246,6 +246,8 @@ Public Class ModuleTests
 
         SaveSetting(m_title, Section, "MeetingItemsStatus", "Only")
         Assert.Equal("", Copies())
+        WriteRules("1|ann|1|c@x.com|1|legal")
+        Assert.Equal("CC:c@x.com", Copies(meeting:=True))
     End Sub
 
     <Fact>

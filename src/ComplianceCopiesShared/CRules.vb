@@ -267,9 +267,9 @@ ErrorHandler:
         Private Function XMLDecode(ByVal expression As String) As String
 			Dim XMLDecodedText As String = expression
 
-			XMLDecodedText = Replace(XMLDecodedText, "&amp;", "&")
 			XMLDecodedText = Replace(XMLDecodedText, "&lt;", "<")
 			XMLDecodedText = Replace(XMLDecodedText, "&gt;", ">")
+			XMLDecodedText = Replace(XMLDecodedText, "&amp;", "&")
 			Return XMLDecodedText
 		End Function
 

@@ -41,10 +41,11 @@ Public Class Engine
     ''' A message in the profile. toLine is ";"-separated. account names one of the profile's mail
     ''' accounts, or none (a POP or IMAP account). sender is "name;address", an address the
     ''' profile's address book has no entry for ("/..." for an Exchange address); when empty the
-    ''' profile's user sends. onBehalfOf is "name;SMTP address".
+    ''' profile's user sends. onBehalfOf is "name;SMTP address". meeting makes it a meeting request.
     ''' </summary>
-    Public Function CreateMessage(ByVal toLine As String, ByVal subject As String, Optional ByVal isPrivate As Boolean = False, Optional ByVal account As String = "", Optional ByVal sender As String = "", Optional ByVal onBehalfOf As String = "") As MailItem
-        Dim mail As New MailItem(olApp.Session) With {.Subject = subject}
+    Public Function CreateMessage(ByVal toLine As String, ByVal subject As String, Optional ByVal isPrivate As Boolean = False, Optional ByVal account As String = "", Optional ByVal sender As String = "", Optional ByVal onBehalfOf As String = "", Optional ByVal meeting As Boolean = False) As OutlookItem
+        Dim mail As OutlookItem = If(meeting, New MeetingItem(olApp.Session), New MailItem(olApp.Session))
+        mail.Subject = subject
         For Each address As String In Split(toLine, ";")
             If Trim(address) <> "" Then mail.Recipients.Add(Trim(address)).Resolve()
         Next
@@ -65,7 +66,7 @@ Public Class Engine
     ''' Hands the message to YSItemEvent of each module subscribed to Send, and answers whether
     ''' it may go.
     ''' </summary>
-    Public Function Send(ByVal mail As MailItem) As Boolean
+    Public Function Send(ByVal mail As OutlookItem) As Boolean
         Dim cancel As Boolean = False
         For Each subscription In m_subscriptions
             If subscription.Item2 = EventSelectorType.EventSelectorType_service_Send Then

@@ -6,7 +6,7 @@ Module Program
 
     ''' <summary>
     ''' Arguments, each "name=value" or a flag: to=, subject=, private, account=, from=,
-    ''' onbehalf=, user=, accounts= (see Engine) and button.
+    ''' onbehalf=, user=, accounts=, meeting (see Engine) and button.
     ''' </summary>
     Function Main(ByVal args() As String) As Integer
         Dim options As New Dictionary(Of String, String)
@@ -24,7 +24,7 @@ Module Program
         theModule.YSExplorerOpen(Nothing)
         If options.ContainsKey("button") Then theModule.YSButtonAction(0, False)
 
-        Dim mail = engine.CreateMessage(opt("to", ""), opt("subject", ""), options.ContainsKey("private"), opt("account", ""), opt("from", ""), opt("onbehalf", ""))
+        Dim mail = engine.CreateMessage(opt("to", ""), opt("subject", ""), options.ContainsKey("private"), opt("account", ""), opt("from", ""), opt("onbehalf", ""), options.ContainsKey("meeting"))
         engine.Send(mail)
         Dim typeNames() As String = {"", "To", "CC", "BCC"}
         For Each recipient In mail.Recipients
