@@ -84,7 +84,7 @@ Public Class ModuleTests
     End Function
 
     <Fact>
-    Public Sub Job1_ModuleIsCreatedByProgIdIdentifiesItselfStartsAndShutsDown()
+    Public Sub ModuleIsCreatedByProgIdIdentifiesItselfStartsAndShutsDown()
         SaveSetting(m_title, Section, "AddInId", "")
         WriteRules("0||1|c@x.com|0|")
         Dim engine As New Engine("Pat Lee;pat@example.com", "Main")
@@ -107,7 +107,7 @@ Public Class ModuleTests
     End Sub
 
     <Fact>
-    Public Sub Job2_OpeningAnExplorerSubscribesToSend()
+    Public Sub OpeningAnExplorerSubscribesToSend()
         WriteRules("0||1|c@x.com|0|")
         Dim engine As New Engine("Pat Lee;pat@example.com", "Main")
         Dim theModule = StartModule(engine)
@@ -122,7 +122,7 @@ Public Class ModuleTests
     End Sub
 
     <Fact>
-    Public Sub Job3_ButtonTurnsCopiesOffAndOnAgain()
+    Public Sub ButtonTurnsCopiesOffAndOnAgain()
         WriteRules("0||1|c@x.com|0|")
         Dim theModule = StartModule(New Engine("Pat Lee;pat@example.com", "Main"))
         SaveSetting(m_title, Section, "BCCButtonCaption", "BCC On")
@@ -135,7 +135,7 @@ Public Class ModuleTests
     End Sub
 
     <Fact>
-    Public Sub Job4_SampleSettingsAddCopiesOnSend()
+    Public Sub SampleSettingsAddCopiesOnSend()
         File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "ComplianceCopiesSettings.xml"), m_rulesFile, True)
 
         Assert.Equal("CC:compliance@example.com BCC:legal@example.com BCC:archive@example.com", Copies(subject:="The Contract for May"))
@@ -143,7 +143,7 @@ Public Class ModuleTests
     End Sub
 
     <Fact>
-    Public Sub Job5_RulesLoadFromTheDefaultFolderAndFromFileSettingsLocation()
+    Public Sub RulesLoadFromTheDefaultFolderAndFromFileSettingsLocation()
         File.WriteAllText(DefaultSettingsFile, RulesXml("0||1|a@x.com|0|", "2|x|2|b@x.com|0|"))
         DeleteSetting(m_title, Section, "FileSettingsLocation")
         Dim rules As New CRules
@@ -161,7 +161,7 @@ Public Class ModuleTests
     End Sub
 
     <Fact>
-    Public Sub Job6_PublicHelpersMapCodesEncodeAndCompare()
+    Public Sub PublicHelpersMapCodesEncodeAndCompare()
         For code = 0 To 5
             Assert.Equal(code, CRules.FetchConditionTypeId(CRules.FetchConditionTypeText(code)))
         Next
