@@ -219,22 +219,22 @@ errHandler:
 
         Dim olMailItem As Object = Nothing
 
-        Dim iCheckCCEnabled As Integer
-        Dim sCheckCCEnabled As String
-
         Dim iCheckBySubjectEnabled As Integer
+        Dim sCheckBySubjectEnabled As String
+
+        Dim iCheckAllEmailsEnabled As Integer
 
         Dim iCheckByToEnabled As Integer
         Dim sCheckByToEnabled As String
 
-        Dim iCheckByAccountNameEnabled As Integer
-        Dim sCheckByAccountNameEnabled As String
+        Dim iCheckByFromEnabled As Integer
+        Dim sCheckByFromEnabled As String
 
         Dim iCheckBySentOnBehalfOfEnabled As Integer
         Dim sCheckBySentOnBehalfOfEnabled As String
 
-        Dim iCheckByFromEnabled As Integer
-        Dim sCheckByFromEnabled As String
+        Dim iCheckByAccountNameEnabled As Integer
+        Dim sCheckByAccountNameEnabled As String
         Dim cancelThis As Boolean = False
         Dim bPassCheck As Boolean
 
@@ -306,15 +306,15 @@ errHandler:
 
                 ' The flags are reset for each rule so a condition from the previous rule cannot
                 ' carry over.
-                iCheckBySubjectEnabled = 0
+                iCheckAllEmailsEnabled = 0
                 iCheckByToEnabled = 0
                 sCheckByToEnabled = ""
-                iCheckCCEnabled = 0
-                sCheckCCEnabled = ""
-                iCheckByFromEnabled = 0
-                sCheckByFromEnabled = ""
+                iCheckBySubjectEnabled = 0
+                sCheckBySubjectEnabled = ""
                 iCheckByAccountNameEnabled = 0
                 sCheckByAccountNameEnabled = ""
+                iCheckByFromEnabled = 0
+                sCheckByFromEnabled = ""
                 iCheckBySentOnBehalfOfEnabled = 0
                 sCheckBySentOnBehalfOfEnabled = ""
 
@@ -324,19 +324,19 @@ errHandler:
                 ' ConditionType leaves every flag at 0, so CheckCC returns False and the rule
                 ' never fires.
                 If myRule.ConditionType = 0 Then
-                    iCheckBySubjectEnabled = 1
+                    iCheckAllEmailsEnabled = 1
                 ElseIf myRule.ConditionType = 1 Then
                     iCheckByToEnabled = 1
                     sCheckByToEnabled = myRule.ConditionValue.ToLower
                 ElseIf myRule.ConditionType = 2 Then
-                    iCheckCCEnabled = 1
-                    sCheckCCEnabled = myRule.ConditionValue.ToLower
+                    iCheckBySubjectEnabled = 1
+                    sCheckBySubjectEnabled = myRule.ConditionValue.ToLower
                 ElseIf myRule.ConditionType = 3 Then
-                    iCheckByFromEnabled = 1
-                    sCheckByFromEnabled = myRule.ConditionValue.ToLower
-                ElseIf myRule.ConditionType = 4 Then
                     iCheckByAccountNameEnabled = 1
                     sCheckByAccountNameEnabled = myRule.ConditionValue.ToLower
+                ElseIf myRule.ConditionType = 4 Then
+                    iCheckByFromEnabled = 1
+                    sCheckByFromEnabled = myRule.ConditionValue.ToLower
                 ElseIf myRule.ConditionType = 5 Then
                     iCheckBySentOnBehalfOfEnabled = 1
                     sCheckBySentOnBehalfOfEnabled = myRule.ConditionValue.ToLower
@@ -346,10 +346,10 @@ errHandler:
 
                 bPassCheck = False
                 ' The flags are Integers, so any non-zero value counts as True here.
-                If iCheckBySubjectEnabled Then
+                If iCheckAllEmailsEnabled Then
                     bPassCheck = True
                 Else
-                    bPassCheck = CheckCC(olMailItem, iCheckCCEnabled, sCheckCCEnabled, iCheckByToEnabled, sCheckByToEnabled, iCheckByFromEnabled, sCheckByFromEnabled, iCheckByAccountNameEnabled, sCheckByAccountNameEnabled, iCheckBySentOnBehalfOfEnabled, sCheckBySentOnBehalfOfEnabled)
+                    bPassCheck = CheckCC(olMailItem, iCheckBySubjectEnabled, sCheckBySubjectEnabled, iCheckByToEnabled, sCheckByToEnabled, iCheckByAccountNameEnabled, sCheckByAccountNameEnabled, iCheckByFromEnabled, sCheckByFromEnabled, iCheckBySentOnBehalfOfEnabled, sCheckBySentOnBehalfOfEnabled)
                 End If
 
                 WriteToLog("YSItemEvent", "Checking conditions: " & bPassCheck.ToString)
