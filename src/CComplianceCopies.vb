@@ -323,21 +323,21 @@ errHandler:
                 ' Only one flag is set per rule. ConditionType 0 matches every message. An unknown
                 ' ConditionType leaves every flag at 0, so CheckCC returns False and the rule
                 ' never fires.
-                If myRule.ConditionType = 0 Then
+                If myRule.ConditionType = ComplianceCopiesShared.CRules.ConditionType.AllEmails Then
                     iCheckAllEmailsEnabled = 1
-                ElseIf myRule.ConditionType = 1 Then
+                ElseIf myRule.ConditionType = ComplianceCopiesShared.CRules.ConditionType.IfToContains Then
                     iCheckByToEnabled = 1
                     sCheckByToEnabled = myRule.ConditionValue.ToLower
-                ElseIf myRule.ConditionType = 2 Then
+                ElseIf myRule.ConditionType = ComplianceCopiesShared.CRules.ConditionType.IfSubjectContains Then
                     iCheckBySubjectEnabled = 1
                     sCheckBySubjectEnabled = myRule.ConditionValue.ToLower
-                ElseIf myRule.ConditionType = 3 Then
+                ElseIf myRule.ConditionType = ComplianceCopiesShared.CRules.ConditionType.IfAccountNameContains Then
                     iCheckByAccountNameEnabled = 1
                     sCheckByAccountNameEnabled = myRule.ConditionValue.ToLower
-                ElseIf myRule.ConditionType = 4 Then
+                ElseIf myRule.ConditionType = ComplianceCopiesShared.CRules.ConditionType.IfFromContains Then
                     iCheckByFromEnabled = 1
                     sCheckByFromEnabled = myRule.ConditionValue.ToLower
-                ElseIf myRule.ConditionType = 5 Then
+                ElseIf myRule.ConditionType = ComplianceCopiesShared.CRules.ConditionType.IfSentOnBehalfOfContains Then
                     iCheckBySentOnBehalfOfEnabled = 1
                     sCheckBySentOnBehalfOfEnabled = myRule.ConditionValue.ToLower
                 End If
@@ -1112,12 +1112,12 @@ errHandler:
         Dim emailAccountName As String
         Dim myKeywords As CKeywords
 
-        If theRule.ExceptionType = 0 Then
+        If theRule.ExceptionType = ComplianceCopiesShared.CRules.ExceptionType.NoExceptions Then
             Exit Function
         End If
 
         'Check the "TO" exception field first
-        If theRule.ExceptionType = 1 Then
+        If theRule.ExceptionType = ComplianceCopiesShared.CRules.ExceptionType.ExceptIfToContains Then
             pattern = theRule.ExceptionValue.ToLower
 
             Dim pattern2 As CKeywords
@@ -1144,7 +1144,7 @@ errHandler:
 
             myKeywords = Nothing
 
-        ElseIf theRule.ExceptionType = 2 Then
+        ElseIf theRule.ExceptionType = ComplianceCopiesShared.CRules.ExceptionType.ExceptIfSubjectContains Then
             pattern = theRule.ExceptionValue.ToLower
 
             sSubject = olMailItem.Subject
@@ -1175,7 +1175,7 @@ errHandler:
 
             myKeywords = Nothing
 
-        ElseIf theRule.ExceptionType = 3 Then
+        ElseIf theRule.ExceptionType = ComplianceCopiesShared.CRules.ExceptionType.ExceptIfAccountNameContains Then
             ' This call refreshes the m_ fields from the current message before they are read.
             FetchExceptionParameters(olMailItem)
 
@@ -1207,7 +1207,7 @@ errHandler:
 
             myKeywords = Nothing
 
-        ElseIf theRule.ExceptionType = 4 Then
+        ElseIf theRule.ExceptionType = ComplianceCopiesShared.CRules.ExceptionType.ExceptIfFromContains Then
             FetchExceptionParameters(olMailItem)
 
             pattern = theRule.ExceptionValue.ToLower
@@ -1351,7 +1351,7 @@ errHandler:
 
             CheckForExceptions = found
 
-        ElseIf theRule.ExceptionType = 5 Then
+        ElseIf theRule.ExceptionType = ComplianceCopiesShared.CRules.ExceptionType.ExceptIfSentOnBehalfOfContains Then
             FetchExceptionParameters(olMailItem)
 
             pattern = theRule.ExceptionValue.ToLower
@@ -1426,7 +1426,7 @@ errHandler:
 
             CheckForExceptions = found
 
-        ElseIf theRule.ExceptionType = 6 Then
+        ElseIf theRule.ExceptionType = ComplianceCopiesShared.CRules.ExceptionType.ExceptIfPrivate Then
             ' This test reads the message sensitivity directly and needs no Redemption lookup.
             If olMailItem.Sensitivity = Outlook.OlSensitivity.olPrivate Then
                 WriteToLog("YSItemEvent", "MailItem not BCC'ed because it is marked private")
