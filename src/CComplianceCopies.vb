@@ -187,11 +187,11 @@ errHandler:
         '//**optional module API function
 
         'Toggle the BCC button
-        Dim secretKeyword As String
+        Dim buttonCaption As String
 
-        secretKeyword = GetSetting(YSUtil_GetAppTitle(), m_section, "BCCButtonCaption", "BCC On")
+        buttonCaption = GetSetting(YSUtil_GetAppTitle(), m_section, "BCCButtonCaption", "BCC On")
 
-        If secretKeyword = "BCC On" Then
+        If buttonCaption = "BCC On" Then
             SaveSetting(YSUtil_GetAppTitle(), m_section, "BCCButtonCaption", "BCC Off")
         Else
             SaveSetting(YSUtil_GetAppTitle(), m_section, "BCCButtonCaption", "BCC On")
@@ -522,16 +522,16 @@ errHandler:
     ''' A missing setting defaults to "BCC On", so the feature is on until the button is pressed.
     ''' </summary>
     Private Function ButtonEnabled() As Boolean
-        Dim iSaveContents As Boolean = False
-        Dim secretKeyword As String
+        Dim bEnabled As Boolean = False
+        Dim buttonCaption As String
 
-        secretKeyword = GetSetting(YSUtil_GetAppTitle(), m_section, "BCCButtonCaption", "BCC On")
+        buttonCaption = GetSetting(YSUtil_GetAppTitle(), m_section, "BCCButtonCaption", "BCC On")
 
-        If secretKeyword = "BCC On" Then
-            iSaveContents = True
+        If buttonCaption = "BCC On" Then
+            bEnabled = True
         End If
 
-        Return iSaveContents
+        Return bEnabled
     End Function
 
     ''' <summary>
@@ -631,7 +631,7 @@ errHandler:
         Dim emailSentOnBehalfOfAddress As String = ""
         Dim emailFromName As String = ""
         Dim emailFromAddress As String = ""
-        Dim bErrorOccurred As Boolean = False
+        Dim bMatched As Boolean = False
         Dim bFound As Boolean
         Dim myKeywords As CKeywords
         Dim iCounter As Integer
@@ -643,7 +643,7 @@ errHandler:
         Dim myFromAddress As String
         Dim myFromName As String
         Dim foundDefaultEmailFrom As Boolean
-        Dim bFound2 As Boolean
+        Dim bSentOnBehalfOfChecked As Boolean
         Dim sentByEntry As Redemption.RDOAddressEntry
 
         ' The subject is lowercased here, but the keyword text is used as given. A match therefore
@@ -665,20 +665,20 @@ errHandler:
 
                 iFound = MyCompare(pattern, textSubject)
                 If iFound Then
-                    bErrorOccurred = True
+                    bMatched = True
                     Exit For
                 Else
-                    bErrorOccurred = False
+                    bMatched = False
                 End If
             Next
 
-            WriteToLog("CheckCC", "Found: " & bErrorOccurred)
+            WriteToLog("CheckCC", "Found: " & bMatched)
 
             myKeywords = Nothing
         End If
 
         If saveByToEnabled Then
-            If Not bErrorOccurred Then
+            If Not bMatched Then
                 ' The To line is split on ";" so each recipient is tested on its own. Single
                 ' quotes around a recipient are removed first.
                 pattern = LCase(CStr(olMailItem.To))
@@ -700,14 +700,14 @@ errHandler:
                     'Look for one match within the value
                     bFound = IsAMatch(pattern, textTo)
                     If bFound Then
-                        bErrorOccurred = True
+                        bMatched = True
                         Exit For
                     Else
-                        bErrorOccurred = False
+                        bMatched = False
                     End If
                 Next
 
-                WriteToLog("CheckCC", "Found: " & bErrorOccurred)
+                WriteToLog("CheckCC", "Found: " & bMatched)
             End If
         End If
 
@@ -853,7 +853,7 @@ errHandler:
 
 
         If saveByAccountNameEnabled Then
-            If Not bErrorOccurred Then
+            If Not bMatched Then
                 If emailAccountName <> "" Then
                     emailAccountName = LCase(emailAccountName)
 
@@ -869,27 +869,27 @@ errHandler:
 
                         iFound = MyCompare(emailAccountName, textAccountName)
                         If iFound Then
-                            bErrorOccurred = True
+                            bMatched = True
                             Exit For
                         Else
-                            bErrorOccurred = False
+                            bMatched = False
                         End If
                     Next
 
                     myKeywords = Nothing
 
-                    WriteToLog("CheckCC", "Found: " & bErrorOccurred)
+                    WriteToLog("CheckCC", "Found: " & bMatched)
                 End If
             End If
         End If
 
         If saveByFromEnabled Then
 
-            If Not bErrorOccurred Then
-                ' bFound2 records that a sent-on-behalf-of value existed and was compared against
-                ' textFrom.
+            If Not bMatched Then
+                ' bSentOnBehalfOfChecked records that a sent-on-behalf-of value existed and was
+                ' compared against textFrom.
                 If emailSentOnBehalfOfAddress <> "" Then
-                    bFound2 = True
+                    bSentOnBehalfOfChecked = True
 
                     pattern = StripQuotes(emailSentOnBehalfOfAddress)
                     pattern = LCase(pattern)
@@ -906,22 +906,22 @@ errHandler:
 
                         iFound = MyCompare(pattern, textFrom)
                         If iFound Then
-                            bErrorOccurred = True
+                            bMatched = True
                             Exit For
                         Else
-                            bErrorOccurred = False
+                            bMatched = False
                         End If
                     Next
 
                     myKeywords = Nothing
 
-                    WriteToLog("CheckCC", "Found: " & bErrorOccurred)
+                    WriteToLog("CheckCC", "Found: " & bMatched)
                 End If
             End If
 
-            If Not bErrorOccurred Then
+            If Not bMatched Then
                 If emailSentOnBehalfOfName <> "" Then
-                    bFound2 = True
+                    bSentOnBehalfOfChecked = True
 
                     pattern = StripQuotes(emailSentOnBehalfOfName)
                     pattern = LCase(pattern)
@@ -938,25 +938,25 @@ errHandler:
 
                         iFound = MyCompare(pattern, textFrom)
                         If iFound Then
-                            bErrorOccurred = True
+                            bMatched = True
                             Exit For
                         Else
-                            bErrorOccurred = False
+                            bMatched = False
                         End If
                     Next
 
                     myKeywords = Nothing
 
-                    WriteToLog("CheckCC", "Found: " & bErrorOccurred)
+                    WriteToLog("CheckCC", "Found: " & bMatched)
                 End If
             End If
 
             'Now check on the FromAddress when it is different than validated through the sentOnBehalfOf
-            If Not bErrorOccurred Then
+            If Not bMatched Then
                 If emailFromAddress <> "" Then
                     ' When From was filled from the current user and a sent-on-behalf-of value was
                     ' already compared, the direct From checks are skipped.
-                    If foundDefaultEmailFrom And bFound2 Then
+                    If foundDefaultEmailFrom And bSentOnBehalfOfChecked Then
                         'We already checked the SMTPAddress.  Now we only re-check the direct FromAddress's
                         WriteToLog("CheckCC", "Skipping direct From Name comparison")
                     Else
@@ -975,23 +975,23 @@ errHandler:
 
                             iFound = MyCompare(pattern, textFrom)
                             If iFound Then
-                                bErrorOccurred = True
+                                bMatched = True
                                 Exit For
                             Else
-                                bErrorOccurred = False
+                                bMatched = False
                             End If
                         Next
 
                         myKeywords = Nothing
 
-                        WriteToLog("CheckCC", "Found: " & bErrorOccurred)
+                        WriteToLog("CheckCC", "Found: " & bMatched)
                     End If
                 End If
             End If
 
-            If Not bErrorOccurred Then
+            If Not bMatched Then
                 If emailFromName <> "" Then
-                    If foundDefaultEmailFrom And bFound2 Then
+                    If foundDefaultEmailFrom And bSentOnBehalfOfChecked Then
                         'We already checked the SMTPAddress.  Now we only re-check the direct FromAddress's
                         WriteToLog("CheckCC", "Skipping direct From Address comparison")
                     Else
@@ -1010,23 +1010,23 @@ errHandler:
 
                             iFound = MyCompare(pattern, textFrom)
                             If iFound Then
-                                bErrorOccurred = True
+                                bMatched = True
                                 Exit For
                             Else
-                                bErrorOccurred = False
+                                bMatched = False
                             End If
                         Next
 
                         myKeywords = Nothing
 
-                        WriteToLog("CheckCC", "Found: " & bErrorOccurred)
+                        WriteToLog("CheckCC", "Found: " & bMatched)
                     End If
                 End If
             End If
         End If
 
         If saveBySentOnBehalfOfEnabled Then
-            If Not bErrorOccurred Then
+            If Not bMatched Then
                 If emailSentOnBehalfOfName <> "" Then
                     sentOnBehalfOfPattern = StripQuotes(emailSentOnBehalfOfName)
                     sentOnBehalfOfPattern = LCase(sentOnBehalfOfPattern)
@@ -1043,20 +1043,20 @@ errHandler:
 
                         iFound = MyCompare(sentOnBehalfOfPattern, textSentOnBehalfOf)
                         If iFound Then
-                            bErrorOccurred = True
+                            bMatched = True
                             Exit For
                         Else
-                            bErrorOccurred = False
+                            bMatched = False
                         End If
                     Next
 
                     myKeywords = Nothing
 
-                    WriteToLog("CheckCC", "Found: " & bErrorOccurred)
+                    WriteToLog("CheckCC", "Found: " & bMatched)
                 End If
             End If
 
-            If Not bErrorOccurred Then
+            If Not bMatched Then
                 If emailSentOnBehalfOfAddress <> "" Then
                     sentOnBehalfOfPattern = StripQuotes(emailSentOnBehalfOfAddress)
                     sentOnBehalfOfPattern = LCase(sentOnBehalfOfPattern)
@@ -1073,23 +1073,23 @@ errHandler:
 
                         iFound = MyCompare(sentOnBehalfOfPattern, textSentOnBehalfOf)
                         If iFound Then
-                            bErrorOccurred = True
+                            bMatched = True
                             Exit For
                         Else
-                            bErrorOccurred = False
+                            bMatched = False
                         End If
                     Next
 
                     myKeywords = Nothing
 
-                    WriteToLog("CheckCC", "Found: " & bErrorOccurred)
+                    WriteToLog("CheckCC", "Found: " & bMatched)
                 End If
             End If
         End If
 
         ' This is the only place the match result is returned. Every exit through errHandler
         ' leaves the False set at the start.
-        CheckCC = bErrorOccurred
+        CheckCC = bMatched
 
         Exit Function
 errHandler:
@@ -1120,19 +1120,19 @@ errHandler:
         If theRule.ExceptionType = ComplianceCopiesShared.CRules.ExceptionType.ExceptIfToContains Then
             pattern = theRule.ExceptionValue.ToLower
 
-            Dim pattern2 As CKeywords
+            Dim recipients As CKeywords
             Dim myString As String = olMailItem.To
             myString = LCase(myString)
 
             'Handle multiple email recipients
-            pattern2 = New CKeywords
-            pattern2.KeywordListDelimiter = ";"
+            recipients = New CKeywords
+            recipients.KeywordListDelimiter = ";"
             ' Each ";"-separated recipient has its surrounding single quotes removed and is tested
             ' separately. One match is enough.
-            pattern2.KeywordList = myString
+            recipients.KeywordList = myString
 
-            For i As Integer = 0 To pattern2.PhraseCount() - 1
-                myString = pattern2.PhraseItem(i)
+            For i As Integer = 0 To recipients.PhraseCount() - 1
+                myString = recipients.PhraseItem(i)
                 myString = StripQuotes(myString)
 
                 bPassCheck = IsAMatch(myString, pattern)
