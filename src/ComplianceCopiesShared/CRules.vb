@@ -50,15 +50,15 @@ Namespace ComplianceCopiesShared
         ''' </summary>
         Public Shared Function FetchConditionTypeText(ByVal conditionType As Integer) As String
             Dim ruleConditionText As String = "All Emails"
-            If conditionType = 1 Then
+            If conditionType = CRules.ConditionType.IfToContains Then
                 ruleConditionText = "If 'To:' Contains"
-            ElseIf conditionType = 2 Then
+            ElseIf conditionType = CRules.ConditionType.IfSubjectContains Then
                 ruleConditionText = "If Subject Contains"
-            ElseIf conditionType = 3 Then
+            ElseIf conditionType = CRules.ConditionType.IfAccountNameContains Then
                 ruleConditionText = "If Account Name Contains"
-            ElseIf conditionType = 4 Then
+            ElseIf conditionType = CRules.ConditionType.IfFromContains Then
                 ruleConditionText = "If From Contains"
-            ElseIf conditionType = 5 Then
+            ElseIf conditionType = CRules.ConditionType.IfSentOnBehalfOfContains Then
                 ruleConditionText = "If Sent On Behalf Of Contains"
             End If
             Return ruleConditionText
@@ -69,9 +69,9 @@ Namespace ComplianceCopiesShared
         ''' </summary>
         Public Shared Function FetchActionTypeText(ByVal actionType As Integer) As String
             Dim ruleActionText As String = "CC"
-            If actionType = 1 Then
+            If actionType = CRules.ActionType.CC Then
                 ruleActionText = "CC"
-            ElseIf actionType = 2 Then
+            ElseIf actionType = CRules.ActionType.BCC Then
                 ruleActionText = "BCC"
             End If
             Return ruleActionText
@@ -81,21 +81,21 @@ Namespace ComplianceCopiesShared
         ''' Code 0 and unknown codes give an empty text, which FetchExceptionTypeId maps back to 0.
         ''' </summary>
         Public Shared Function FetchExceptionTypeText(ByVal exceptionType As Integer) As String
-            Dim ruleActionText As String = ""
-            If exceptionType = 1 Then
-                ruleActionText = "Except if 'To:' Contains"
-            ElseIf exceptionType = 2 Then
-                ruleActionText = "Except if Subject Contains"
-            ElseIf exceptionType = 3 Then
-                ruleActionText = "Except if Account Name Contains"
-            ElseIf exceptionType = 4 Then
-                ruleActionText = "Except if From Contains"
-            ElseIf exceptionType = 5 Then
-                ruleActionText = "Except if Sent On Behalf Of Contains"
-            ElseIf exceptionType = 6 Then
-                ruleActionText = "Except if the message is marked Private"
+            Dim ruleExceptionText As String = ""
+            If exceptionType = CRules.ExceptionType.ExceptIfToContains Then
+                ruleExceptionText = "Except if 'To:' Contains"
+            ElseIf exceptionType = CRules.ExceptionType.ExceptIfSubjectContains Then
+                ruleExceptionText = "Except if Subject Contains"
+            ElseIf exceptionType = CRules.ExceptionType.ExceptIfAccountNameContains Then
+                ruleExceptionText = "Except if Account Name Contains"
+            ElseIf exceptionType = CRules.ExceptionType.ExceptIfFromContains Then
+                ruleExceptionText = "Except if From Contains"
+            ElseIf exceptionType = CRules.ExceptionType.ExceptIfSentOnBehalfOfContains Then
+                ruleExceptionText = "Except if Sent On Behalf Of Contains"
+            ElseIf exceptionType = CRules.ExceptionType.ExceptIfPrivate Then
+                ruleExceptionText = "Except if the message is marked Private"
             End If
-            Return ruleActionText
+            Return ruleExceptionText
         End Function
 
         ''' <summary>
@@ -103,17 +103,17 @@ Namespace ComplianceCopiesShared
         ''' any other text gives 0 (AllEmails).
         ''' </summary>
         Public Shared Function FetchConditionTypeId(ByVal conditionTypeText As String) As Integer
-            Dim ruleConditionType As Integer = 0
+            Dim ruleConditionType As Integer = CRules.ConditionType.AllEmails
             If conditionTypeText = "If 'To:' Contains" Then
-                ruleConditionType = 1
+                ruleConditionType = CRules.ConditionType.IfToContains
             ElseIf conditionTypeText = "If Subject Contains" Then
-                ruleConditionType = 2
+                ruleConditionType = CRules.ConditionType.IfSubjectContains
             ElseIf conditionTypeText = "If Account Name Contains" Then
-                ruleConditionType = 3
+                ruleConditionType = CRules.ConditionType.IfAccountNameContains
             ElseIf conditionTypeText = "If From Contains" Then
-                ruleConditionType = 4
+                ruleConditionType = CRules.ConditionType.IfFromContains
             ElseIf conditionTypeText = "If Sent On Behalf Of Contains" Then
-                ruleConditionType = 5
+                ruleConditionType = CRules.ConditionType.IfSentOnBehalfOfContains
             End If
             Return ruleConditionType
         End Function
@@ -122,29 +122,29 @@ Namespace ComplianceCopiesShared
         ''' Any other text gives 1 (CC).
         ''' </summary>
         Public Shared Function FetchActionTypeId(ByVal actionTypeText As String) As Integer
-            Dim ruleActionType As Integer = 1
+            Dim ruleActionType As Integer = CRules.ActionType.CC
             If actionTypeText = "CC" Then
-                ruleActionType = 1
+                ruleActionType = CRules.ActionType.CC
             ElseIf actionTypeText = "BCC" Then
-                ruleActionType = 2
+                ruleActionType = CRules.ActionType.BCC
             End If
             Return ruleActionType
         End Function
 
         Public Shared Function FetchExceptionTypeId(ByVal ExceptionTypeText As String) As Integer
-            Dim ruleExceptionType As Integer = 0
+            Dim ruleExceptionType As Integer = CRules.ExceptionType.NoExceptions
             If ExceptionTypeText = "Except if 'To:' Contains" Then
-                ruleExceptionType = 1
+                ruleExceptionType = CRules.ExceptionType.ExceptIfToContains
             ElseIf ExceptionTypeText = "Except if Subject Contains" Then
-                ruleExceptionType = 2
+                ruleExceptionType = CRules.ExceptionType.ExceptIfSubjectContains
             ElseIf ExceptionTypeText = "Except if Account Name Contains" Then
-                ruleExceptionType = 3
+                ruleExceptionType = CRules.ExceptionType.ExceptIfAccountNameContains
             ElseIf ExceptionTypeText = "Except if From Contains" Then
-                ruleExceptionType = 4
+                ruleExceptionType = CRules.ExceptionType.ExceptIfFromContains
             ElseIf ExceptionTypeText = "Except if Sent On Behalf Of Contains" Then
-                ruleExceptionType = 5
+                ruleExceptionType = CRules.ExceptionType.ExceptIfSentOnBehalfOfContains
             ElseIf ExceptionTypeText = "Except if the message is marked Private" Then
-                ruleExceptionType = 6
+                ruleExceptionType = CRules.ExceptionType.ExceptIfPrivate
             End If
             Return ruleExceptionType
         End Function
@@ -154,7 +154,7 @@ Namespace ComplianceCopiesShared
         ''' load or when index is out of range.
         ''' </summary>
         Public Function Item(ByVal index As Integer) As CRule
-            Return (CType(m_rules(index), CRule))
+            Return m_rules(index)
         End Function
 
         ''' <summary>
@@ -173,20 +173,20 @@ Namespace ComplianceCopiesShared
         End Function
         Private Function LoadXMLFile() As Boolean
             On Error GoTo ErrorHandler
-            Dim exposureString As String : Dim readSettingsStatus As Boolean = False
-            Dim settingsFile As String : Dim exposureFile As String
+            Dim settingsXML As String : Dim readSettingsStatus As Boolean = False
+            Dim settingsFile As String : Dim settingsLocation As String
             Dim sReader As StreamReader
 
             'Check for file in default location
             settingsFile = CYSUtil.YSUtil_GetAppDataFolder(False) & "ComplianceCopiesSettings.xml"
 
             'Check for changed location
-            exposureFile = GetSetting(CYSUtil.YSUtil_GetAppTitle(), m_section, "FileSettingsLocation", settingsFile)
-            If exposureFile <> "" Then
-                WriteToLog("LoadXMLFile", "Fetching file from " & exposureFile)
-                sReader = New StreamReader(exposureFile)
-                exposureString = sReader.ReadToEnd()
-                readSettingsStatus = ReadSettingsFromXML(exposureString) 'This populates the rules
+            settingsLocation = GetSetting(CYSUtil.YSUtil_GetAppTitle(), m_section, "FileSettingsLocation", settingsFile)
+            If settingsLocation <> "" Then
+                WriteToLog("LoadXMLFile", "Fetching file from " & settingsLocation)
+                sReader = New StreamReader(settingsLocation)
+                settingsXML = sReader.ReadToEnd()
+                readSettingsStatus = ReadSettingsFromXML(settingsXML) 'This populates the rules
                 WriteToLog("LoadXMLFile", "Read settings successfully: " & readSettingsStatus)
                 sReader.Close() : sReader.Dispose() : sReader = Nothing
             End If
@@ -222,16 +222,16 @@ ErrorHandler:
             ruleNode = rulesXML.GetElementsByTagName("ComplianceCopiesRules")
             ' If the file has no ComplianceCopiesRules element, this is Nothing and the loop
             ' raises an error.
-            eRulesNode = CType(ruleNode.Item(0), Xml.XmlNode)
+            eRulesNode = ruleNode.Item(0)
 
 			' The child nodes are read by position, so each rule element needs at least seven
 			' children in a fixed order. Index 0 is never read, and a shorter element raises an
 			' error and goes to the handler.
 			For i = 1 To eRulesNode.ChildNodes.Count
 
-                n = CType(eRulesNode.ChildNodes(i - 1), Xml.XmlNode)
+                n = eRulesNode.ChildNodes(i - 1)
                 x = New CRule
-                x.ConditionId = CInt(i)
+                x.ConditionId = i
                 x.ConditionType = CInt(n.ChildNodes(1).InnerText)
                 x.ConditionValue = XMLDecode(n.ChildNodes(2).InnerText)
                 ' Other values are not rejected here. Any text that is not numeric raises an error
